@@ -40,7 +40,7 @@ Public Class PcxDecoder
                 frame.Height = (yMax - yMin) + 1
 
                 Dim raster As New List(Of Byte)()
-                While ms.Position < ms.Length
+                While ms.Position < ms.Length AndAlso raster.Count < frame.BytesPerLine * frame.NPlanes * frame.Height
                     Dim b As Byte = br.ReadByte()
                     If (b And &HC0) = &HC0 Then
                         Dim count As Integer = (b And &H3F)
