@@ -28,10 +28,7 @@ Public Class PcxDecoderTests
         For i = 0 To 255
             picture.SetPixel(i Mod 64, i \ 64, Color.FromArgb(i, i, i))
         Next
-        Dim path = IO.Path.GetTempFileName()
-        PcxWriter.SavePcx(path, picture)
-        Dim decoded = PcxDecoder.ToBitmap(New PcxDecoder().DecodeFrame(File.ReadAllBytes(path)))
-        File.Delete(path)
+        Dim decoded = PcxDecoder.ToBitmap(New PcxDecoder().DecodeFrame(PcxWriterTests.Save(picture)))
         For i = 0 To 255
             Assert.Equal(Color.FromArgb(i, i, i).ToArgb(), decoded.GetPixel(i Mod 64, i \ 64).ToArgb())
         Next

@@ -1,5 +1,5 @@
 Public Class PcxWriterTests
-    Private Shared Function Save(picture As Bitmap) As Byte()
+    Friend Shared Function Save(picture As Bitmap) As Byte()
         Dim path = IO.Path.GetTempFileName()
         PcxWriter.SavePcx(path, picture)
         Dim data = File.ReadAllBytes(path)
