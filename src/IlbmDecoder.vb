@@ -43,7 +43,7 @@ Public Class IlbmDecoder
                 If formId <> "FORM" Then Throw New Exception("Not an IFF file (missing FORM header)")
                 Dim formSize = ReadBigEndianUInt32(br)
                 Dim formType = Text.Encoding.ASCII.GetString(br.ReadBytes(4))
-                If formType <> "ILBM" AndAlso formType <> "PBM" Then
+                If formType <> "ILBM" AndAlso formType <> "PBM " Then
                     Throw New Exception("Not an ILBM/PBM file (found type: " & formType & ")")
                 End If
 
@@ -127,8 +127,10 @@ Public Class IlbmDecoder
                         End If
 
                         '  Unpack BODY chunk (decompress if needed)
-                        Dim rowBytes = ((frame.Width + 15) \ 16) * 2
-                        Dim numPlanes = frame.Depth
+                        ' PBM rows hold one byte per pixel, padded to an even length
+                        Dim isPbm = formType = "PBM "
+                        Dim rowBytes = If(isPbm, ((frame.Width + 1) \ 2) * 2, ((frame.Width + 15) \ 16) * 2)
+                        Dim numPlanes = If(isPbm, 1, frame.Depth)
                         If masking = 1 Then numPlanes += 1 ' mskHasMask
 
                         ReDim frame.Pixels(frame.Width - 1, frame.Height - 1)
@@ -151,7 +153,11 @@ Public Class IlbmDecoder
 
                                     '  Convert bitplanes to chunky pixels
                                     For x = 0 To frame.Width - 1
-                                        If frame.Depth = 24 Then
+                                        If isPbm Then
+                                            ' PBM: each byte is a palette index
+                                            Dim idx As Integer = planeRows(0)(x)
+                                            frame.Pixels(x, y) = If(idx < frame.Palette.Length, frame.Palette(idx), Color.Black)
+                                        ElseIf frame.Depth = 24 Then
                                             ' 24-bit: 8 planes per color channel, no HAM
                                             Dim r As Integer = 0, g As Integer = 0, b As Integer = 0
                                             For bit = 0 To 7

@@ -50,6 +50,9 @@ Public Class IlbmDecoderTests
     Public Sub DecodesAnIndexedPicture()
         Dim file = Form("ILBM", Bmhd(4, 1, 2), Cmap(Color.Black, Red, Green, Blue), Camg(0), Chunk("BODY", Row(2, 3, 2, 1, 0)))
         AssertRgb({Blue, Green, Red, Color.Black}, Pixels(file))
+        ' PBM: one byte per pixel, each row padded to an even length.
+        Dim pbm = Form("PBM ", Bmhd(3, 1, 8), Cmap(Color.Black, Red, Green, Blue), Chunk("BODY", New Byte() {3, 2, 1, 0}))
+        AssertRgb({Blue, Green, Red}, Pixels(pbm))
     End Sub
 
     <Fact>
