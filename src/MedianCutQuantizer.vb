@@ -133,7 +133,7 @@ Public Class MedianCutQuantizer
         ' Copy to safe Format24bppRgb - this handles ALL input formats
         Dim safeCopy As New Bitmap(source.Width, source.Height, PixelFormat.Format24bppRgb)
         Using g As Graphics = Graphics.FromImage(safeCopy)
-            g.DrawImage(source, 0, 0)
+            g.DrawImage(source, 0, 0, source.Width, source.Height)
         End Using
 
         Dim pd = safeCopy.LockBits(rect, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb)
@@ -258,7 +258,7 @@ Public Class MedianCutQuantizer
         ' Bitmap.LockBits on the source
         Dim rgbSource As New Bitmap(source.Width, source.Height, PixelFormat.Format24bppRgb)
         Using g As Graphics = Graphics.FromImage(rgbSource)
-            g.DrawImage(source, 0, 0)
+            g.DrawImage(source, 0, 0, source.Width, source.Height)
         End Using
 
         Dim srcData = rgbSource.LockBits(New Rectangle(0, 0, rgbSource.Width, rgbSource.Height),
