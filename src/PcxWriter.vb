@@ -204,6 +204,7 @@ Friend Module PcxWriter
                 End If
             End Using
         End Using
+        bmp.Dispose()
     End Sub
 
     Private Function RleEncode(data As Byte()) As Byte()
