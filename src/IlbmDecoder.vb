@@ -64,21 +64,21 @@ Public Class IlbmDecoder
                 Dim bmhd = chunks.FirstOrDefault(Function(c) c.Id = "BMHD")
                 If bmhd Is Nothing Then Throw New Exception("No BMHD chunk found")
                 Dim frame = New IlbmFrame()
-                Using ms2 = New MemoryStream(bmhd.Data)
-                    Using br2 = New BinaryReader(ms2)
-                        frame.Width = ReadBigEndianUInt16(br2)
-                        frame.Height = ReadBigEndianUInt16(br2)
-                        br2.ReadInt16() ' x
-                        br2.ReadInt16() ' y
-                        frame.Depth = br2.ReadByte()
-                        Dim masking = br2.ReadByte()
-                        Dim compression = br2.ReadByte()
-                        br2.ReadByte() ' pad
-                        Dim transparent = ReadBigEndianUInt16(br2)
-                        Dim xAspect = br2.ReadByte()
-                        Dim yAspect = br2.ReadByte()
-                        Dim pageWidth = ReadBigEndianUInt16(br2)
-                        Dim pageHeight = ReadBigEndianUInt16(br2)
+                Using bmhdStream = New MemoryStream(bmhd.Data)
+                    Using bmhdReader = New BinaryReader(bmhdStream)
+                        frame.Width = ReadBigEndianUInt16(bmhdReader)
+                        frame.Height = ReadBigEndianUInt16(bmhdReader)
+                        bmhdReader.ReadInt16() ' x
+                        bmhdReader.ReadInt16() ' y
+                        frame.Depth = bmhdReader.ReadByte()
+                        Dim masking = bmhdReader.ReadByte()
+                        Dim compression = bmhdReader.ReadByte()
+                        bmhdReader.ReadByte() ' pad
+                        Dim transparent = ReadBigEndianUInt16(bmhdReader)
+                        Dim xAspect = bmhdReader.ReadByte()
+                        Dim yAspect = bmhdReader.ReadByte()
+                        Dim pageWidth = ReadBigEndianUInt16(bmhdReader)
+                        Dim pageHeight = ReadBigEndianUInt16(bmhdReader)
 
                         ' Find CMAP chunk
                         Dim cmap = chunks.FirstOrDefault(Function(c) c.Id = "CMAP")
@@ -90,9 +90,9 @@ Public Class IlbmDecoder
 
                         '  Parse CAMG for mode bits
                         If camg IsNot Nothing Then
-                            Using ms3 = New MemoryStream(camg.Data)
-                                Using br3 = New BinaryReader(ms3)
-                                    frame.ViewMode = CInt(ReadBigEndianUInt32(br3))
+                            Using camgStream = New MemoryStream(camg.Data)
+                                Using camgReader = New BinaryReader(camgStream)
+                                    frame.ViewMode = CInt(ReadBigEndianUInt32(camgReader))
                                     frame.IsHam = (frame.ViewMode And &H800) <> 0
                                     frame.IsHalfBrite = (frame.ViewMode And &H80) <> 0
                                 End Using
@@ -134,8 +134,8 @@ Public Class IlbmDecoder
                         If masking = 1 Then numPlanes += 1 ' mskHasMask
 
                         ReDim frame.Pixels(frame.Width - 1, frame.Height - 1)
-                        Using ms4 = New MemoryStream(body.Data)
-                            Using br4 = New BinaryReader(ms4)
+                        Using bodyStream = New MemoryStream(body.Data)
+                            Using bodyReader = New BinaryReader(bodyStream)
                                 For y = 0 To frame.Height - 1
                                     Dim planeRows As New List(Of Byte())
                                     ' Read each bitplane row
@@ -143,9 +143,9 @@ Public Class IlbmDecoder
                                         Dim rowData As Byte()
                                         If compression = 1 Then
                                             ' ByteRun1 (RLE)
-                                            rowData = DecompressByteRun1(br4, rowBytes)
+                                            rowData = DecompressByteRun1(bodyReader, rowBytes)
                                         Else
-                                            rowData = br4.ReadBytes(rowBytes)
+                                            rowData = bodyReader.ReadBytes(rowBytes)
                                         End If
                                         If rowData.Length < rowBytes Then ReDim Preserve rowData(rowBytes - 1)
                                         planeRows.Add(rowData)
@@ -172,9 +172,9 @@ Public Class IlbmDecoder
                                             ' HAM8/HAM6 decoding
                                             Dim val As Integer = 0
                                             For bit = 0 To frame.Depth - 1
-                                                Dim idx = x \ 8
+                                                Dim byteIdx = x \ 8
                                                 Dim bitPos = 7 - (x Mod 8)
-                                                val = val Or (((planeRows(bit)(idx) >> (bitPos And 7)) And 1) << bit)
+                                                val = val Or (((planeRows(bit)(byteIdx) >> (bitPos And 7)) And 1) << bit)
                                             Next
                                             If frame.Depth = 6 Then
                                                 Dim ctrl = (val >> 4) And 3
