@@ -163,9 +163,9 @@ Public Class IlbmDecoder
                                             For bit = 0 To 7
                                                 Dim byteIdx = x \ 8
                                                 Dim bitPos = 7 - (x Mod 8)
-                                                r = r Or (((planeRows(bit)(byteIdx) >> (bitPos And 7)) And 1) << bit)
-                                                g = g Or (((planeRows(bit + 8)(byteIdx) >> (bitPos And 7)) And 1) << bit)
-                                                b = b Or (((planeRows(bit + 16)(byteIdx) >> (bitPos And 7)) And 1) << bit)
+                                                r = r Or (((planeRows(bit)(byteIdx) >> bitPos) And 1) << bit)
+                                                g = g Or (((planeRows(bit + 8)(byteIdx) >> bitPos) And 1) << bit)
+                                                b = b Or (((planeRows(bit + 16)(byteIdx) >> bitPos) And 1) << bit)
                                             Next
                                             frame.Pixels(x, y) = Color.FromArgb(r, g, b)
                                         ElseIf frame.IsHam Then
@@ -174,7 +174,7 @@ Public Class IlbmDecoder
                                             For bit = 0 To frame.Depth - 1
                                                 Dim byteIdx = x \ 8
                                                 Dim bitPos = 7 - (x Mod 8)
-                                                val = val Or (((planeRows(bit)(byteIdx) >> (bitPos And 7)) And 1) << bit)
+                                                val = val Or (((planeRows(bit)(byteIdx) >> bitPos) And 1) << bit)
                                             Next
                                             If frame.Depth = 6 Then
                                                 Dim ctrl = (val >> 4) And 3
@@ -249,7 +249,7 @@ Public Class IlbmDecoder
                                             For bit = 0 To frame.Depth - 1
                                                 Dim byteIdx = x \ 8
                                                 Dim bitPos = 7 - (x Mod 8)
-                                                idx = idx Or (((planeRows(bit)(byteIdx) >> (bitPos And 7)) And 1) << bit)
+                                                idx = idx Or (((planeRows(bit)(byteIdx) >> bitPos) And 1) << bit)
                                             Next
                                             Dim colorIndex As Integer = idx And &H1F
                                             Dim halfbrite As Boolean = (idx And &H20) <> 0
@@ -269,7 +269,7 @@ Public Class IlbmDecoder
                                             For bit = 0 To frame.Depth - 1
                                                 Dim byteIdx = x \ 8
                                                 Dim bitPos = 7 - (x Mod 8)
-                                                idx = idx Or (((planeRows(bit)(byteIdx) >> (bitPos And 7)) And 1) << bit)
+                                                idx = idx Or (((planeRows(bit)(byteIdx) >> bitPos) And 1) << bit)
                                             Next
                                             If idx < frame.Palette.Length Then
                                                 frame.Pixels(x, y) = frame.Palette(idx)
