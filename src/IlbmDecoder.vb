@@ -88,7 +88,7 @@ Public Class IlbmDecoder
                         Dim body = chunks.FirstOrDefault(Function(c) c.Id = "BODY")
                         If body Is Nothing Then Throw New Exception("No BODY chunk found")
 
-                        '  Parse CAMG for mode bits
+                        ' Parse CAMG for mode bits
                         If camg IsNot Nothing Then
                             Using camgStream = New MemoryStream(camg.Data)
                                 Using camgReader = New BinaryReader(camgStream)
@@ -100,12 +100,12 @@ Public Class IlbmDecoder
                         End If
 
                         ' If no CAMG, infer from depth
-                        '  Only consider HAM if depth is 6
+                        ' Only consider HAM if depth is 6
                         If camg Is Nothing AndAlso frame.Depth = 6 Then
                             frame.IsHam = True
                         End If
 
-                        '  Parse CMAP for palette
+                        ' Parse CMAP for palette
                         If cmap IsNot Nothing Then
                             Dim palColors = cmap.Data.Length \ 3
                             ReDim frame.Palette(palColors - 1)
@@ -126,7 +126,7 @@ Public Class IlbmDecoder
                             Next
                         End If
 
-                        '  Unpack BODY chunk (decompress if needed)
+                        ' Unpack BODY chunk (decompress if needed)
                         ' PBM rows hold one byte per pixel, padded to an even length
                         Dim isPbm = formType = "PBM "
                         Dim rowBytes = If(isPbm, ((frame.Width + 1) \ 2) * 2, ((frame.Width + 15) \ 16) * 2)
@@ -151,7 +151,7 @@ Public Class IlbmDecoder
                                         planeRows.Add(rowData)
                                     Next
 
-                                    '  Convert bitplanes to chunky pixels
+                                    ' Convert bitplanes to chunky pixels
                                     For x = 0 To frame.Width - 1
                                         If isPbm Then
                                             ' PBM: each byte is a palette index

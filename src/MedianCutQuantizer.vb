@@ -254,7 +254,7 @@ Public Class MedianCutQuantizer
         Next
         result.Palette = pal
 
-        ' CopyRgb: copy to a safe Format24bppRgb bitmap instead of using
+        ' Copy to a safe Format24bppRgb bitmap instead of using
         ' Bitmap.LockBits on the source
         Dim rgbSource As New Bitmap(source.Width, source.Height, PixelFormat.Format24bppRgb)
         Using g As Graphics = Graphics.FromImage(rgbSource)
