@@ -15,7 +15,7 @@ Public Class MedianCutQuantizer
         End Sub
 
         Public Function ToColor() As Color
-            Return Color.FromArgb(CInt(R), CInt(G), CInt(B))
+            Return Color.FromArgb(R, G, B)
         End Function
     End Structure
 
@@ -64,12 +64,12 @@ Public Class MedianCutQuantizer
             MinR = 255 : MinG = 255 : MinB = 255
             MaxR = 0 : MaxG = 0 : MaxB = 0
             For Each p In Pixels
-                If p.R < MinR Then MinR = CInt(p.R)
-                If p.R > MaxR Then MaxR = CInt(p.R)
-                If p.G < MinG Then MinG = CInt(p.G)
-                If p.G > MaxG Then MaxG = CInt(p.G)
-                If p.B < MinB Then MinB = CInt(p.B)
-                If p.B > MaxB Then MaxB = CInt(p.B)
+                If p.R < MinR Then MinR = p.R
+                If p.R > MaxR Then MaxR = p.R
+                If p.G < MinG Then MinG = p.G
+                If p.G > MaxG Then MaxG = p.G
+                If p.B < MinB Then MinB = p.B
+                If p.B > MaxB Then MaxB = p.B
             Next
         End Sub
 
@@ -80,9 +80,9 @@ Public Class MedianCutQuantizer
         Public Function AverageColor() As Color
             Dim sumR As Long = 0, sumG As Long = 0, sumB As Long = 0
             For Each p In Pixels
-                sumR += CInt(p.R)
-                sumG += CInt(p.G)
-                sumB += CInt(p.B)
+                sumR += p.R
+                sumG += p.G
+                sumB += p.B
             Next
             If Pixels.Count = 0 Then Return Color.Black
             Return Color.FromArgb(CInt(sumR \ Pixels.Count), CInt(sumG \ Pixels.Count), CInt(sumB \ Pixels.Count))
@@ -275,7 +275,7 @@ Public Class MedianCutQuantizer
         For y = 0 To source.Height - 1
             For x = 0 To source.Width - 1
                 Dim srcIdx = y * srcStride + x * 3
-                Dim srcColor = Color.FromArgb(CInt(srcBuf(srcIdx + 2)), CInt(srcBuf(srcIdx + 1)), CInt(srcBuf(srcIdx)))
+                Dim srcColor = Color.FromArgb(srcBuf(srcIdx + 2), srcBuf(srcIdx + 1), srcBuf(srcIdx))
 
                 Dim bestIdx As Integer = FindNearestColor(srcColor, palette)
 
