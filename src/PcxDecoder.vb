@@ -26,8 +26,7 @@ Public Class PcxDecoder
                 Dim yMax As UInt16 = br.ReadUInt16()
                 Dim hDpi As UInt16 = br.ReadUInt16()
                 Dim vDpi As UInt16 = br.ReadUInt16()
-                Dim colorData As Byte() = New Byte(47) {}
-                colorData = br.ReadBytes(48)
+                Dim colorData As Byte() = br.ReadBytes(48)
                 Dim reserved As Byte = br.ReadByte()
                 frame.NPlanes = br.ReadByte()
                 frame.BytesPerLine = br.ReadUInt16()
@@ -43,7 +42,7 @@ Public Class PcxDecoder
                 While ms.Position < ms.Length AndAlso raster.Count < frame.BytesPerLine * frame.NPlanes * frame.Height
                     Dim b As Byte = br.ReadByte()
                     If (b And &HC0) = &HC0 Then
-                        Dim count As Integer = (b And &H3F)
+                        Dim count As Integer = b And &H3F
                         If count > 0 Then
                             Dim val As Byte = br.ReadByte()
                             For i As Integer = 1 To count
@@ -99,7 +98,7 @@ Public Class PcxDecoder
                             Dim offset As Integer = yp * frame.BytesPerLine + xp
                             If offset < raster.Count Then
                                 Dim index As Byte = raster(offset)
-                                frame.Pixels(xp, yp) = palette(CInt(index))
+                                frame.Pixels(xp, yp) = palette(index)
                             End If
                         Next
                     Next
@@ -138,7 +137,7 @@ Public Class PcxDecoder
                             Dim offset As Integer = yp * frame.BytesPerLine + xp \ 2
                             If offset < raster.Count Then
                                 Dim b As Byte = raster(offset)
-                                Dim idx As Integer = (If((xp And 1) = 0, (CInt(b) >> 4) And 15, CInt(b) And 15))
+                                Dim idx As Integer = If((xp And 1) = 0, (b >> 4) And 15, b And 15)
                                 frame.Pixels(xp, yp) = frame.Palette(idx)
                             End If
                         Next
@@ -156,7 +155,7 @@ Public Class PcxDecoder
                             If offset < raster.Count Then
                                 Dim b As Byte = raster(offset)
                                 Dim bit As Integer = 7 - (xp Mod 8)
-                                Dim idx As Integer = (CInt(b) >> bit) And 1
+                                Dim idx As Integer = (b >> bit) And 1
                                 frame.Pixels(xp, yp) = frame.Palette(idx)
                             End If
                         Next
@@ -180,7 +179,7 @@ Public Class PcxDecoder
                                 If offset < raster.Count Then
                                     Dim b As Byte = raster(offset)
                                     Dim bit As Integer = 7 - (xp Mod 8)
-                                    Dim plane As Integer = (CInt(b) >> bit) And 1
+                                    Dim plane As Integer = (b >> bit) And 1
                                     index = index Or (plane << p)
                                 End If
                             Next
