@@ -174,8 +174,8 @@ Public Class PcxDecoder
                     For yp As Integer = 0 To frame.Height - 1
                         For xp As Integer = 0 To frame.Width - 1
                             Dim index As Integer = 0
-                            For p As Integer = 0 To 3
-                                Dim offset As Integer = yp * frame.BytesPerLine * 4 + p * frame.BytesPerLine + xp \ 8
+                            For p As Integer = 0 To frame.NPlanes - 1
+                                Dim offset As Integer = yp * frame.BytesPerLine * frame.NPlanes + p * frame.BytesPerLine + xp \ 8
                                 If offset < raster.Count Then
                                     Dim b As Byte = raster(offset)
                                     Dim bit As Integer = 7 - (xp Mod 8)
